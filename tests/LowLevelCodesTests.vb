@@ -48,4 +48,43 @@ Public Class LowLevelCodesTests
         Assert.Equal(77, CInt(Valore("SELECT ar_livmindb FROM artico WHERE ar_codart = 'D'")))
     End Sub
 
+    <Fact>
+    Public Sub PhasedArticleLevelsLandOnItsPhasesAndBoughtOnesAreNotWritten()
+        ' A uses P's last phase 20 and the bought B; P's phase 10 uses C. P is phased (cycle 10, 20),
+        ' so phase 10 is the child of phase 20.
+        Articolo("A", "A")
+        Articolo("P", "P", strGesfasi:="S", nUltfase:=20)
+        Articolo("C", "C")
+        Articolo("B", strMakebuy:="B")
+        For Each nFase In {10, 20}
+            Ins("cicli", "codditt", DITTA, "dd_coddb", "P", "dd_fase", nFase)
+            Ins("artfasi", "codditt", DITTA, "af_codart", "P", "af_fase", nFase, "af_livmindb", 77)
+        Next
+        Legame("A", "P", nFaseFiglio:=20)
+        Legame("A", "B")
+        Legame("P", "C", nFaseIniz:=10)
+
+        CalcolaLivelli(True)
+
+        Assert.Equal(0, CInt(Valore("SELECT ar_livmindb FROM artico WHERE ar_codart = 'A'")))
+        Assert.Equal(1, CInt(Valore("SELECT af_livmindb FROM artfasi WHERE af_codart = 'P' AND af_fase = 20")))
+        Assert.Equal(2, CInt(Valore("SELECT af_livmindb FROM artfasi WHERE af_codart = 'P' AND af_fase = 10")))
+        Assert.Equal(9999, CInt(Valore("SELECT zln_llcode FROM zzllcnew WHERE zln_codart = 'B'")))
+        Assert.Equal(77, CInt(Valore("SELECT ar_livmindb FROM artico WHERE ar_codart = 'B'")))
+    End Sub
+
+    <Fact>
+    Public Sub LevelsTakenFromTheBillsBand()
+        Articolo("A", "A")
+        Articolo("P", "P", strGesfasi:="S")
+        Articolo("D")
+        Esegui("UPDATE distbas SET db_fascialiv = 3")
+
+        Assert.True(oCld.CreaLLCDaFasLiv8_1(DITTA, False, False))
+
+        ' Without bModLex the phased P is left to the last insert, with the articles without a bill.
+        Dim dtt As DataTable = Leggi("SELECT zln_codart, zln_llcode FROM zzllcnew ORDER BY zln_codart")
+        Assert.Equal({"A3", "D9999", "P9999"}, dtt.AsEnumerable().Select(Function(r) r(0) & r(1)))
+    End Sub
+
 End Class
