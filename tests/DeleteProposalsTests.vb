@@ -41,6 +41,17 @@ Public Class DeleteProposalsTests
     End Sub
 
     <Fact>
+    Public Sub WithoutSizesTheSizesRowsOfStateXStay()
+        Proposta(1, "H", "X")
+        Proposta(2, "O", " ", nOlprogr:=1)
+
+        Assert.True(oCld.CancellaOrdlistX(DITTA, False))
+
+        Assert.Empty(Resta("ordlist", "ol_progr"))
+        Assert.Equal({"D11", "D12"}, Resta("ordlisttc", "ol_progr"))
+    End Sub
+
+    <Fact>
     Public Sub UnconfirmedProposalsOfEveryKindAndPlantGo()
         Proposta(1, "H", " ", 1)
         Proposta(2, "O", " ", 1, nOlprogr:=1)
