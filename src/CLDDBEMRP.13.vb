@@ -143,7 +143,7 @@ Partial Public Class CLDDBEMRP
                 If nchkNonconsDatImp = 1 Or (nchkNonconsDatImp = 0 And nckPosticipaDateAnte = 1) Then
                     If nchkNonconsDatImp = 1 Then
                         sSQL = " UPDATE zzdomind  SET tti_datcons = " & CDataSQL(strDatelab) & " , tti_datord = " & CDataSQL(strDatelab) & _
-                               " WHERE codditt = " & CStrSQL(strDitta) & " AND tti_tipork = 'Y' OR tti_tipork = 'X' "
+                               " WHERE codditt = " & CStrSQL(strDitta) & " AND (tti_tipork = 'Y' OR tti_tipork = 'X') "
                         Execute(sSQL, DBTIPO.PRJ1, Nothing)
 
                     ElseIf nckPosticipaDateAnte = 1 Then
@@ -201,7 +201,7 @@ Partial Public Class CLDDBEMRP
             sSQL = " UPDATE zzdomind  SET tti_faseterz = 0 " & _
                       " FROM zzdomind INNER JOIN artico ON artico.codditt = zzdomind.codditt AND artico.ar_codart = zzdomind.tti_codart " & _
                       " WHERE artico.codditt = " & CStrSQL(strDitta) & _
-                      " AND artico.ar_gesfasi = 'N' OR (artico.ar_gesfasi = 'S' AND " & NTSCStr(IIf(bModLEX = False, "1=1", "1=0")) & ")"
+                      " AND (artico.ar_gesfasi = 'N' OR (artico.ar_gesfasi = 'S' AND " & NTSCStr(IIf(bModLEX = False, "1=1", "1=0")) & "))"
             Execute(sSQL, DBTIPO.PRJ1, Nothing)
 
             Return True
