@@ -390,8 +390,8 @@ Partial Public Class CLDDBEMRP
                         ' With the new reorder handling, quantity on order counts as available,
                         ' but only from here on. The shortfall rows above still used stock without
                         ' orders. For example, stock 5, on order 20, minimum 15 gives 25, so no
-                        ' reorder; without the flag, 5 < 15 triggers one. The later "N" branches
-                        ' subtract this same adjusted nEsist.
+                        ' reorder; without the flag, 5 < 15 triggers one. The "N" branch just below
+                        ' subtracts this same adjusted nEsist.
                         nEsist = nEsist + NTSCDec(Ro("xap_ordin"))
                         nEsist = ArrDbl(nEsist, 3)
 
@@ -570,7 +570,7 @@ Partial Public Class CLDDBEMRP
                                                     ": la politica di riordino è gestita 'A punto di riordino ricost. scorte' e la scorta minima è ugulale o supera la scorta massima. Articolo scartato."
                                                 GoTo NextRec
                                             Else
-                                                nQtOrd = nScomax - nEsist
+                                                nQtOrd = nScomax - nQtD
                                             End If
 
                                     End Select
@@ -654,7 +654,7 @@ Partial Public Class CLDDBEMRP
                                                 ": la politica di riordino è gestita 'A punto di riordino ricost. scorte' e la scorta minima è ugulale o supera la scorta massima. Articolo scartato."
                                             GoTo NextRec
                                         Else
-                                            nQtOrd = nScomax - nEsist
+                                            nQtOrd = nScomax - nQtD
                                         End If
 
                                 End Select
@@ -1148,7 +1148,7 @@ NextRec:
                                                             ": la politica di riordino è gestita 'A punto di riordino ricost. scorte' e la scorta minima è ugulale o supera la scorta massima. Articolo scartato."
                                                         GoTo NextRecTC
                                                     Else
-                                                        nQtOrd = nScomax - nEsist
+                                                        nQtOrd = nScomax - nQtD
                                                     End If
 
                                             End Select

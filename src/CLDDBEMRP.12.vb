@@ -410,6 +410,7 @@ prossimofase:
                                                                    " ON artico.codditt = tabtagl.codditt AND artico.ar_codtagl = tabtagl.tb_codtagl," & _
                                                             " tabmaga" & _
                                                             " WHERE artico.codditt = " & CLN__STD.CStrSQL(strDitta) & _
+                                                            " AND artico.codditt = tabmaga.codditt AND tabmaga.tb_codmaga = " & CLN__STD.NTSCInt(trven.Rows(Nriga).Item("tb_codmaga")) & _
                                                             " AND (ar_consmrp = 'S') AND (ar_tipoopz = ' ' OR ar_tipoopz = 'O')" & _
                                                             " AND (ar_gesfasi = 'N') AND ar_codtagl <> 0 " & _
                                                             " AND (NOT EXISTS (SELECT apt_codart FROM artprotc" & _
@@ -574,7 +575,7 @@ prossimolegno:
                                                             " artfasi, tabmaga" & _
                                                             " WHERE artico.codditt = " & CLN__STD.CStrSQL(strDitta) & _
                                                             " AND artico.codditt = artfasi.codditt " & _
-                                                            " AND artico.codditt = tabmaga.codditt " & _
+                                                            " AND artico.codditt = tabmaga.codditt AND tabmaga.tb_codmaga = " & CLN__STD.NTSCInt(trven.Rows(Nriga).Item("tb_codmaga")) & _
                                                             " AND artico.ar_codart = artfasi.af_codart " & _
                                                             " AND (ar_consmrp = 'S') AND (ar_tipoopz = ' ' OR ar_tipoopz = 'O')" & _
                                                             " AND (ar_gesfasi = 'S') AND ar_codtagl <> 0 " & _

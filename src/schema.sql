@@ -1209,7 +1209,7 @@ CREATE TABLE zzfabpri (
   ttl_commeca INT NOT NULL DEFAULT 0,
   ttl_datcons DATETIME NULL,
   ttl_datord DATETIME NULL,
-  ttl_descr1 VARCHAR(100) NOT NULL DEFAULT '',
+  ttl_descr1 VARCHAR(100) NULL,
   ttl_fase1 INT NOT NULL DEFAULT 0,
   ttl_fase2 INT NOT NULL DEFAULT 0,
   ttl_faseterz INT NOT NULL DEFAULT 0,
