@@ -251,7 +251,7 @@ Partial Public Class CLDDBEMRP
         Try
             ' The LEFT JOIN returns the item even without an articotc row; the articotc columns
             ' are then null. An unknown item gives an empty table.
-            strSQL = " SELECT ar_rrfence, ar_fcorrlt, ar_gescomm, ar_stainv, ar_consmrp, ar_forn, ar_forn2, ar_gesfasi, ar_ripriord, ar_minord, ar_umdapra, ar_unmis2, ar_confez2, ar_um4, ar_codtagl, articotc.* " & _
+            strSQL = " SELECT ar_rrfence, ar_fcorrlt, ar_gescomm, ar_stainv, ar_consmrp, ar_forn, ar_forn2, ar_gesfasi, ar_ripriord, ar_minord, ar_umpdapra, ar_unmis2, ar_confez2, ar_um4, ar_codtagl, articotc.* " & _
                      " FROM artico LEFT JOIN articotc " & _
                      " ON artico.codditt = articotc.codditt" & _
                      " AND artico.ar_codart = articotc.art_codart  " & _
