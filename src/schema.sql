@@ -1255,7 +1255,7 @@ CREATE TABLE zzfabsec (
   ttn_datiniz DATETIME NULL,
   ttn_datord DATETIME NULL,
   ttn_datval DATETIME NULL,
-  ttn_descr1 VARCHAR(100) NOT NULL DEFAULT '',
+  ttn_descr1 VARCHAR(100) NULL,
   ttn_fascialiv INT NOT NULL DEFAULT 0,
   ttn_fase1 INT NOT NULL DEFAULT 0,
   ttn_fase2 INT NOT NULL DEFAULT 0,
