@@ -89,10 +89,10 @@ Partial Public Class CLDDBEMRP
 			dttTmp.Clear()
 			dttTmp.Dispose()
 
-			' A new start is taken only when more than one existing order falls in the reserved
+			' A new start is taken as soon as one existing order falls in the reserved
 			' range. It then restarts after the highest ol_progr of the whole company, not just
 			' the highest in the range.
-			If lNRecord > 1 Then
+			If lNRecord > 0 Then
 				' Prendo il massimo valore di riga e lo incremento di 1
 				strSQL = " SELECT Max(ol_progr) As Massimo " & " FROM ordlist " _
 						 & " WHERE codditt = " & CStrSQL(strDitta)
