@@ -423,14 +423,14 @@ Partial Public Class CLDDBEMRP
         Dim strSQL As String = ""
 
         Try
-            ' The phase is matched against tts_codmaga2 and the warehouse against tts_codmaga1.
+            ' The phase is matched against tts_fase and the warehouse against tts_codmaga1.
             ' SUM over no matching rows gives one row with a null TotAntic, not an empty table.
             strSQL = " SELECT sum(tts_quant2) as TotAntic " & _
                      " FROM zzsuggaz " & _
                      " WHERE codditt = " & CLN__STD.CStrSQL(strDitta) & _
                      " AND tts_tiposugg = 'AO'" & _
                      " AND tts_codart = " & CLN__STD.CStrSQL(strCodart) & _
-                     " AND tts_codmaga2 = " & nFase & _
+                     " AND tts_fase = " & nFase & _
                      " AND tts_tcindtagl = " & nIndTagl & _
                      " AND tts_codmaga1 = " & nCodmaga & _
                      " AND tts_commeca = " & nCommeca & _
