@@ -20,6 +20,7 @@ Public Class ExceptionMessagesTests
             "tta_dstipork", strTipork, "tta_dsdatcons", dtDs, "tta_fadatcons", dtFa)
     End Sub
 
+    ''' <summary>A suggestion on order O 2026/A/5 row 1, or on proposal lProgrol when given.</summary>
     Private Sub Suggerisci(ByVal strTipo As String, ByVal dQuant As Decimal, ByVal dQuant2 As Decimal, ByVal dtData As Date, ByVal dtData2 As Date, _
                            Optional ByVal strTipork As String = "O", Optional ByVal lProgrol As Integer = 0, Optional ByVal nFase As Integer = 0)
         Assert.True(oCld.InsertZZSuggaz(DITTA, "A", "PZ", dQuant, dQuant2, dtData, dtData2, 1, 0, "", strTipo, strTipo & " A", _
