@@ -408,7 +408,7 @@ Partial Public Class CLDDBEMRP
                                     "ttd_tipo, ttd_descr1, " &
                                     "ttd_misura1, ttd_misura2, ttd_misura3, ttd_faseterz, ttd_commecaord, " &
                                     "ttd_tctaglia, ttd_tcindtagl) " &
-                                    "SELECT " & CLN__STD.CStrSQL(strDitta) & ", ordlist.ol_codart, ordlist.ol_magaz, " &
+                                    "SELECT " & CLN__STD.CStrSQL(strDitta) & ", ordlist.ol_codart, ordlist.ol_magaz2, " &
                                     "ordlist.ol_datcons, ordlist.ol_tipork, 0, ' ', " &
                                     "0, 0, ordlist.ol_progr, 0, ordlist.ol_commeca, " &
                                     "ordlist.ol_unmis, 0, ordlisttc.ol_quant" & Format(I, "00") & ", " &

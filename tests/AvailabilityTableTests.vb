@@ -4,6 +4,10 @@ Public Class AvailabilityTableTests
 
     Private Const DATELAB As String = "15/01/2026"
 
+    Public Sub New()
+        Ins("anagra", "codditt", DITTA, "an_conto", 100, "an_descr1", "Fornitore")
+    End Sub
+
     Private Sub Articolo(ByVal strCodart As String, Optional ByVal strGesfasi As String = "N", Optional ByVal strGescomm As String = "N", _
                          Optional ByVal nCodtagl As Integer = 0, Optional ByVal nUltfase As Integer = 0, Optional ByVal strCoddb As String = Nothing, _
                          Optional ByVal strTipoopz As String = " ", Optional ByVal strPerragg As String = " ")
@@ -29,7 +33,6 @@ Public Class AvailabilityTableTests
                      Optional ByVal nTaglia As Integer = 0)
         Dim dtCons As New Date(2026, 1, 10)
         If strTipork = "O" Then dtCons = New Date(2026, 3, 1)
-        If nNumord = 1 Then Ins("anagra", "codditt", DITTA, "an_conto", 100, "an_descr1", "Fornitore")
         Ins("testord", "codditt", DITTA, "td_tipork", strTipork, "td_anno", 2026, "td_serie", "A", "td_numord", nNumord, "td_conto", 100)
         Ins("movord", "codditt", DITTA, "mo_tipork", strTipork, "mo_anno", 2026, "mo_serie", "A", "mo_numord", nNumord, "mo_riga", 1, _
             "mo_codart", strCodart, "mo_colli", dQuant, "mo_quant", dQuant, "mo_quaeva", dQuaeva, "mo_quapre", dQuapre, "mo_magaz", 1, _
@@ -153,6 +156,109 @@ Public Class AvailabilityTableTests
         aAss.Sort(StringComparer.Ordinal)
         Assert.Equal(Ordinate("P 1 70 SN0  ", "P 1 4 SN0  ", "P 2 5 NS3  ", "C 1 8 SN0  ", "F 1 6 SN0  ", "F 1 3 SN0  ", "P 1 50 NN0 H", _
                               "P 1 30 NN0 O", "P 1 7 NN0 $", "P 2 10 NN0 X", "P 1 15 NN0 H", "P 1 16 NN0 O", "P 2 17 NN0 X"), aAss)
+    End Sub
+
+    <Fact>
+    Public Sub ReservationsStayInTheFiguresWhenAsked()
+        Articolo("P")
+        Articolo("C", strGescomm:="S")
+        Ins("artpro", "codditt", DITTA, "ap_codart", "P", "ap_magaz", 1, "ap_esist", 100, "ap_prenot", 30)
+        Lotto("C", 0, 5, 8, 2)
+        Riga("H", 1, "P", 100, 30, 20)
+        Riga("H", 2, "P", 50, strFlevapre:="S")
+
+        Carica(False, nchkPrenotDisp:=1)
+
+        Assert.Equal(Ordinate("A P 1 15/01 0/0 f0 100  ", "A C 1 15/01 5/0 f0 8  ", "C P 1 10/01 0/0 f5 70 H", "C P 1 10/01 0/0 f5 50 H"), Righe())
+    End Sub
+
+    <Fact>
+    Public Sub ConsideraFlagsChooseTheArticleClasses()
+        ' Per SceglieArticoli a bill marks index 0, a bill with ar_tipoopz 'O' index 8, no bill index 1; earlier phases (SceglieArticoli2) ignore ar_tipoopz.
+        For Each strCod In {"MP", "CR", "PR"}
+            Dim strCoddb As String = If(strCod = "PR", Nothing, strCod)
+            Dim strTipoopz As String = If(strCod = "CR", "O", " ")
+            Articolo(strCod, strCoddb:=strCoddb, strTipoopz:=strTipoopz)
+            Articolo(strCod & "F", "S", nUltfase:=20, strCoddb:=strCoddb, strTipoopz:=strTipoopz)
+            Ins("artpro", "codditt", DITTA, "ap_codart", strCod, "ap_magaz", 1, "ap_esist", 1)
+            Lotto(strCod & "F", 10, 0, 1)
+        Next
+        For Each oCaso In {(1, 0, 0, "CRF MP MPF"), (0, 1, 0, "CR"), (0, 0, 1, "PR PRF"), (1, 1, 0, "CR CRF MP MPF"), _
+                           (0, 1, 1, "CR PR PRF"), (1, 0, 1, "CRF MP MPF PR PRF"), (1, 1, 1, "CR CRF MP MPF PR PRF")}
+            Dim aConsidera(8) As Integer
+            aConsidera(0) = oCaso.Item1
+            aConsidera(8) = oCaso.Item2
+            aConsidera(1) = oCaso.Item3
+            Carica(False, aConsidera:=aConsidera)
+            Dim aArt As New List(Of String)
+            For Each r As DataRow In Leggi("SELECT ttd_codart FROM zzdispsca ORDER BY ttd_codart").Rows
+                aArt.Add(CStr(r(0)))
+            Next
+            Assert.Equal(oCaso.Item4, String.Join(" ", aArt))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ConfirmationFlagsChooseOrdersAndProposals()
+        ' Orders 1 confirmed, 2 not; proposals 1 confirmed (S), 2 unconfirmed (blank), 3 closed (T).
+        Articolo("P")
+        Dim nNum As Integer = 0
+        For Each strTipork In {"H", "O", "X"}
+            Riga(strTipork, nNum + 1, "P", 1, nMagaz2:=If(strTipork = "X", 2, 0))
+            Riga(strTipork, nNum + 2, "P", 2, nMagaz2:=If(strTipork = "X", 2, 0), strConfermato:="N")
+            Proposta(nNum + 1, strTipork, "P", 1, 2, "S")
+            Proposta(nNum + 2, strTipork, "P", 2, 2, " ")
+            Proposta(nNum + 3, strTipork, "P", 3, 2, "T")
+            nNum += 3
+        Next
+        For Each oCaso In {(1, 0, "B1 C1 D1 E1 F1 G1"), (0, 1, "B2 C2 D2 E2 F2 G2"), (1, 1, "B1 B2 C1 C2 D1 D2 E1 E2 F1 F2 G1 G2"), _
+                           (0, 0, "B1 B2 C1 C2 D1 D2 E1 E2 E3 F1 F2 F3 G1 G2 G3")}
+            Carica(False, aOrdini:={oCaso.Item1, oCaso.Item2}, aProposte:={oCaso.Item1, oCaso.Item2})
+            Dim aTipi As New List(Of String)
+            For Each r As DataRow In Leggi("SELECT ttd_tipo, ttd_quant FROM zzdispsca ORDER BY ttd_tipo, ttd_quant").Rows
+                aTipi.Add(CStr(r(0)) & CInt(r(1)))
+            Next
+            Assert.Equal(oCaso.Item3, String.Join(" ", aTipi))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SizePassesLoadEachSizeSlot()
+        Articolo("T", nCodtagl:=1)
+        Articolo("TC", strGescomm:="S", nCodtagl:=1)
+        Articolo("TF", "S", nCodtagl:=1, nUltfase:=20)
+        Ins("tabtagl", "codditt", DITTA, "tb_codtagl", 1, "tb_dest01", "S", "tb_dest02", "M")
+        Ins("artprotc", "codditt", DITTA, "apt_codart", "T", "apt_magaz", 1, "apt_esist01", 5, "apt_prenot01", 1, "apt_esist02", 3)
+        Lotto("TC", 0, 5, 2, nTaglia:=1)
+        Lotto("TF", 20, 0, 6, nTaglia:=2)
+        Lotto("TF", 10, 0, 1, nTaglia:=1)
+        Riga("H", 1, "T", 6, 1, 1, nTaglia:=1)
+        Riga("O", 2, "T", 6, 1, 1, nTaglia:=2)
+        Riga("$", 3, "T", 6, 1, 1, nTaglia:=1)
+        Riga("X", 4, "T", 6, 1, 1, nMagaz2:=2, nTaglia:=1)
+        Proposta(1, "H", "T", 7, nTaglia:=1)
+        Proposta(2, "O", "T", 8, nTaglia:=2)
+
+        Carica(True)
+
+        Assert.Equal(Ordinate("A T 1 15/01 0/0 f0 4 t1S  ", "A T 1 15/01 0/0 f0 3 t2M  ", "A TC 1 15/01 5/0 f0 2 t1S  ", _
+                              "A TF 1 15/01 0/0 f20 6 t2M  ", "A TF 1 15/01 0/0 f10 1 t1S  ", "C T 1 10/01 0/0 f5 4 t1S H", _
+                              "B T 1 01/03 0/0 f5 4 t2M O", "$ T 1 10/01 0/0 f5 4 t1S $", "D T 2 10/01 0/0 f5 5 t1S X", _
+                              "F T 1 20/01 0/0 f0 7 t1S H", "E T 1 20/01 0/0 f0 8 t2M O"), Righe())
+    End Sub
+
+    <Fact>
+    Public Sub TransferProposalsAreBookedToTheDestinationWarehouse()
+        ' Issue 3, point 9: the size pass of CreaDispSca8_11 booked them to ol_magaz.
+        Articolo("P")
+        Articolo("T", nCodtagl:=1)
+        Ins("tabtagl", "codditt", DITTA, "tb_codtagl", 1, "tb_dest01", "S")
+        Proposta(1, "X", "P", 5, nMagaz2:=2)
+        Proposta(2, "X", "T", 6, nMagaz2:=2, nTaglia:=1)
+
+        Carica(True)
+
+        Assert.Equal(Ordinate("G P 2 20/01 0/0 f0 5 X", "G T 2 20/01 0/0 f0 6 t1S X"), Righe())
     End Sub
 
 End Class
