@@ -110,6 +110,8 @@ Public Class AvailabilityTableTests
         Magazzino(3, nMagass:=1)
         Magazzino(9, strConsmrp:="N")
         Ins("artfasi", "codditt", DITTA, "af_codart", "F", "af_fase", 20)
+        ' At warehouse 2 the period of artmaga replaces the article's 'G' (stock, not grouped).
+        Ins("artmaga", "codditt", DITTA, "am_codart", "P", "am_codmaga", 2, "am_perragg", "M")
         For Each oStock In {(1, 100D, 30D), (3, 4D, 0D), (2, -5D, 0D), (9, 1D, 0D)}
             Ins("artpro", "codditt", DITTA, "ap_codart", "P", "ap_magaz", oStock.Item1, "ap_esist", oStock.Item2, "ap_prenot", oStock.Item3)
         Next
@@ -139,15 +141,15 @@ Public Class AvailabilityTableTests
         Assert.True(oCld.CreaDispSca8_16(DITTA, dttTmp))
         Assert.Equal(1, dttTmp.Rows.Count)
         Assert.Equal(20, CInt(dttTmp.Rows(0)("ttd_faseterz")))
-        Assert.True(oCld.CreaDispSca8_15_1(DITTA, "", "M", "31/03/2026", CInt(dttTmp.Rows(0)("ttd_progr"))))
+        Assert.True(oCld.CreaDispSca8_15_1(DITTA, Testo(dttTmp.Rows(0)("am_perragg")), Testo(dttTmp.Rows(0)("ar_perragg")), "31/03/2026", CInt(dttTmp.Rows(0)("ttd_progr"))))
         Assert.True(oCld.CreaDispSca8_17(DITTA))
         Assert.True(oCld.CreaDispSca8_18(DITTA))
         Assert.True(oCld.CreaDispSca8_19(DITTA))
 
-        Assert.Equal(Ordinate("A P 1 15/01 0/0 f0 70  ", "A P 1 15/01 0/0 f0 4  ", "A P 2 15/01 0/0 f0 -5  ", "A C 1 28/02 5/0 f0 8  ", _
+        Assert.Equal(Ordinate("A P 1 15/01 0/0 f0 70  ", "A P 1 15/01 0/0 f0 4  ", "A P 2 28/02 0/0 f0 -5  ", "A C 1 28/02 5/0 f0 8  ", _
                               "A F 1 31/03 0/0 f20 6  ", "A F 1 15/01 0/0 f10 3  ", "C P 1 01/02 0/0 f0 50 H", "B P 1 01/03 0/0 f0 30 O", _
-                              "$ P 1 01/02 0/0 f0 7 $", "D P 2 01/02 0/0 f0 10 X", "F P 1 01/02 0/0 f0 15  ", "E P 1 01/02 0/0 f0 16  ", _
-                              "G P 2 01/02 0/0 f0 17  "), Righe())
+                              "$ P 1 01/02 0/0 f0 7 $", "D P 2 28/02 0/0 f0 10 X", "F P 1 01/02 0/0 f0 15  ", "E P 1 01/02 0/0 f0 16  ", _
+                              "G P 2 28/02 0/0 f0 17  "), Righe())
         Dim aAss As New List(Of String)
         For Each r As DataRow In Leggi("SELECT * FROM zzassdisp WHERE codditt = @p0", DITTA).Rows
             aAss.Add(String.Format("{0} {1} {2:0.##} {3}{4}{5} {6}", r("tta_codart"), r("tta_codmaga"), r("tta_quant"), r("tta_dsgiac"), _
