@@ -38,7 +38,7 @@ Partial Public Class CLDDBEMRP
         Try
             strAND = ""
             If bNuovaGestROP = True Then strAND = " AND Not(tti_numord = 0 AND tti_progrlp = 0 AND tti_progrpv = 0 AND tti_progrol = 0 AND tti_taskid = 0)"
-            sSQL = "DELETE FROM zzdomind WHERE tti_quant = 0" & strAND
+            sSQL = "DELETE FROM zzdomind WHERE codditt = " & CStrSQL(strDitta) & " AND tti_quant = 0" & strAND
             lRow = lRow - Execute(sSQL, DBTIPO.PRJ1, Nothing)
 
             Return True

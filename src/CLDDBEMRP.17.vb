@@ -271,8 +271,7 @@ Partial Public Class CLDDBEMRP
 
                 If bTcp Then
                     For nCount = 1 To 24
-                        ' artmatc is matched on article and phase only, while artmaga is matched
-                        ' on warehouse as well.
+                        ' artmatc is matched on article, phase and warehouse, like artmaga.
                         strSQL = " UPDATE zzdispsca " & _
                                  " SET zzdispsca.ttd_polriord = artmaga.am_polriord, zzdispsca.ttd_scomin = artmatc.amt_sm" & Format(nCount, "00") & _
                                  " , zzdispsca.ttd_scomax = artmatc.amt_sx" & Format(nCount, "00") & _
@@ -281,7 +280,7 @@ Partial Public Class CLDDBEMRP
                                  " zzdispsca.ttd_perragg = artmaga.am_perragg " & _
                                  " FROM ((zzdispsca INNER JOIN artico ON zzdispsca.codditt = artico.codditt AND zzdispsca.ttd_codart = artico.ar_codart) " & _
                                  " INNER JOIN artmaga ON zzdispsca.codditt = artmaga.codditt AND zzdispsca.ttd_codart = artmaga.am_codart AND zzdispsca.ttd_faseterz = artmaga.am_fase AND zzdispsca.ttd_codmaga = artmaga.am_codmaga)" & _
-                                 " INNER JOIN artmatc ON zzdispsca.codditt = artmatc.codditt AND zzdispsca.ttd_codart = artmatc.amt_codart AND zzdispsca.ttd_faseterz = artmatc.amt_fase" & _
+                                 " INNER JOIN artmatc ON zzdispsca.codditt = artmatc.codditt AND zzdispsca.ttd_codart = artmatc.amt_codart AND zzdispsca.ttd_faseterz = artmatc.amt_fase AND zzdispsca.ttd_codmaga = artmatc.amt_codmaga" & _
                                  " WHERE artmaga.codditt = " & CLN__STD.CStrSQL(strDitta) & _
                                  " AND artico.ar_codtagl <> 0 " & _
                                  " AND zzdispsca.ttd_tcindtagl = " & nCount

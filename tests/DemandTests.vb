@@ -250,4 +250,16 @@ Public Class DemandTests
         Assert.Equal("F|1|04-20|04-20|9|10|F", Vedi(nAltra))
     End Sub
 
+    <Fact>
+    Public Sub ZeroDemandIsRemovedOnlyForTheCompany()
+        Dom("F", 1, "R", New Date(2026, 4, 20), 0)
+        Dim nAltra As Integer = Dom("F", 1, "R", New Date(2026, 4, 20), 0, strDitta:="D2")
+        Dim lRow As Integer = 1
+
+        Assert.True(oCld.CreaDomind8_18(DITTA, False, lRow))
+
+        Assert.Equal(0, lRow)
+        Assert.Equal({nAltra}, Leggi("SELECT tti_progr FROM zzdomind").Rows.Cast(Of DataRow).Select(Function(r) CInt(r("tti_progr"))))
+    End Sub
+
 End Class

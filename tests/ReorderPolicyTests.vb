@@ -45,4 +45,19 @@ Public Class ReorderPolicyTests
         Assert.Equal("A 1 0 F 10/50/5, A 2 0 F 10/50/5, FA 1 10 F 1/9/1, FA 1 20 F 1/9/1, T 1 0 F 3/9/2", Politiche())
     End Sub
 
+    <Fact>
+    Public Sub SizedValuesComeFromTheArtmatcRowOfTheWarehouse()
+        Ins("artico", "codditt", DITTA, "ar_codart", "T", "ar_codtagl", 1)
+        For Each oMaga In {(11, 6, 18, 3), (12, 11, 44, 7)}
+            Ins("tabmaga", "codditt", DITTA, "tb_codmaga", oMaga.Item1, "tb_appscmin", "S")
+            Ins("artmaga", "codditt", DITTA, "am_codart", "T", "am_codmaga", oMaga.Item1, "am_polriord", "M")
+            Ins("artmatc", "codditt", DITTA, "amt_codart", "T", "amt_codmaga", oMaga.Item1, "amt_sm01", oMaga.Item2, "amt_sx01", oMaga.Item3, "amt_mo01", oMaga.Item4)
+            Ins("zzdispsca", "codditt", DITTA, "ttd_tipo", "A", "ttd_codart", "T", "ttd_codmaga", oMaga.Item1, "ttd_tcindtagl", 1, "ttd_quant", 1)
+        Next
+
+        Assert.True(oCld.AddPolRiordDispsca(DITTA, False, True))
+
+        Assert.Equal("T 11 0 M 6/18/3, T 12 0 M 11/44/7", Politiche())
+    End Sub
+
 End Class
