@@ -58,6 +58,11 @@ Public MustInherit Class DbTest
         Return Leggi(strSQL, aValori).Rows(0)(0)
     End Function
 
+    ''' <summary>The first column of every row of a query, joined by commas.</summary>
+    Protected Function Colonna(ByVal strSQL As String, ByVal ParamArray aValori() As Object) As String
+        Return String.Join(",", Leggi(strSQL, aValori).Rows.Cast(Of DataRow).Select(Function(r) Convert.ToString(r(0))))
+    End Function
+
     Protected Sub Esegui(ByVal strSQL As String, ByVal ParamArray aValori() As Object)
         Using conn As New MySqlConnection(CLDDBTRDB.StringaConnessione())
             conn.Open()

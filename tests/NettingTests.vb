@@ -15,10 +15,6 @@ Public Class NettingTests
         Ins("zzfabsec", New Object() {"codditt", DITTA, "ttn_codart", strCodart, "ttn_quant", dQuant, "ttn_datcons", dtCons}.Concat(aAltri).ToArray())
     End Sub
 
-    Private Function Colonna(ByVal strSQL As String, ByVal ParamArray aValori() As Object) As String
-        Return String.Join(",", Leggi(strSQL, aValori).Rows.Cast(Of DataRow).Select(Function(r) Convert.ToString(r(0))))
-    End Function
-
     <Fact>
     Public Sub RequirementsAreNettedLevelByLevel()
         Articolo("A", "A")

@@ -5,10 +5,6 @@ Public Class PlannedOrdersTests
     Private Const II_ZZATT As Integer = 11, II_ZZASS As Integer = 12, II_ORLIST As Integer = 13, II_ORLISTTC As Integer = 14
     Private ReadOnly dtCons As New Date(2026, 3, 2)
 
-    Private Function Colonna(ByVal strSQL As String, ByVal ParamArray aValori() As Object) As String
-        Return String.Join(",", Leggi(strSQL, aValori).Rows.Cast(Of DataRow).Select(Function(r) Convert.ToString(r(0))))
-    End Function
-
     Private Function Righe(ByVal dtt As DataTable, ByVal strColonna As String) As String
         Return String.Join(",", dtt.Rows.Cast(Of DataRow).Select(Function(r) Convert.ToString(r(strColonna))))
     End Function
