@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 ' Stand-in for the host framework's standard module (CLN__STD): SQL literals, DBNull-safe
 ' conversions, error reports and the custom-class hook that the data layer calls. See README.md.
 Public Module CLN__STD

@@ -1,5 +1,3 @@
-Imports MySqlConnector
-
 ' The tests share one database, so they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
