@@ -316,8 +316,7 @@ Partial Public Class CLDDBEMRP
                     If bNuovaGestROP Then
 
                         ' Job-order- or phase-managed articles under the new reorder handling.
-                        ' lotcpro is grouped by job order and phase without a phase filter, so
-                        ' every phase of the article in this warehouse is returned.
+                        ' lotcpro is grouped by job order and phase, for this row's phase only.
                         If (NTSCStr(Ro("xar_gescomm")) = "S" Or NTSCStr(Ro("xar_gesfasi")) = "S") And _
                         (strPolicy = "F" Or strPolicy = "G" Or strPolicy = "O" Or ((strPolicy = "M" Or strPolicy = "N") And NTSCStr(Ro("xtb_appscmin")) = "N")) Then
 
@@ -330,11 +329,10 @@ Partial Public Class CLDDBEMRP
                                 strSQL = strSQL & "Sum(lotcpro.lp_esist - lotcpro.lp_prenot) AS Esist "
                             End If
 
-                            ' This query does not depend on nFase. The outer loop runs it once per
-                            ' phase row of the article and warehouse, and each pass inserts the
-                            ' same zero rows again.
+                            ' The outer loop runs this once per phase row of the article and
+                            ' warehouse, so each pass reads its own phase.
                             strSQL = strSQL & "FROM lotcpro WHERE codditt = " & _
-                                CStrSQL(strDitta) & " AND lp_codart = " & CStrSQL(strCodart) & " AND lp_magaz = " & nMagaz & _
+                                CStrSQL(strDitta) & " AND lp_codart = " & CStrSQL(strCodart) & " AND lp_fase = " & nFase & " AND lp_magaz = " & nMagaz & _
                                 " GROUP BY lp_commeca, lp_fase "
 
 
@@ -681,8 +679,8 @@ Partial Public Class CLDDBEMRP
 
                     If bNuovaGestROP Then
 
-                        ' Under the new reorder handling, every job-order/phase group of the
-                        ' article in this warehouse is looked at. No reorder quantity is computed
+                        ' Under the new reorder handling, every job-order group of the article
+                        ' in this phase and warehouse is looked at. No reorder quantity is computed
                         ' here; only zero-quantity rows are written.
                         If (NTSCStr(Ro("xar_gescomm")) = "S" Or NTSCStr(Ro("xar_gesfasi")) = "S") And _
                         (strPolicy = "N" Or strPolicy = "M") And NTSCStr(Ro("xtb_appscmin")) = "S" Then
@@ -699,7 +697,7 @@ Partial Public Class CLDDBEMRP
                             End If
 
                             strSQL = strSQL & "FROM lotcpro WHERE codditt = " & _
-                                CStrSQL(strDitta) & " AND lp_codart = " & CStrSQL(strCodart) & " AND lp_magaz = " & nMagaz & _
+                                CStrSQL(strDitta) & " AND lp_codart = " & CStrSQL(strCodart) & " AND lp_fase = " & nFase & " AND lp_magaz = " & nMagaz & _
                                 " GROUP BY lp_commeca, lp_fase "
 
                             xRs = OpenRecordset(strSQL)

@@ -265,6 +265,7 @@ Partial Public Class CLDDBEMRP
 		Catch myerror
 			' The rollback covers every statement run on conn, including the ttorlist shift.
 			If IsInTrans Then AnnullaTrans()
+			If conn IsNot Nothing Then conn.Close()
 			Throw New NTSException(GestError(myerror, Me, strSQL, oApp.InfoError))
 		End Try
 	End Function

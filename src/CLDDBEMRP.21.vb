@@ -121,8 +121,8 @@ Partial Public Class CLDDBEMRP
     ''' <summary>
     ''' Writes one size quantity of a proposed order to ttorlisttc. The column is picked by size
     ''' index, padded to two digits: index 3 writes ol_quant03 and index 12 writes ol_quant12. Each
-    ''' call fills a single size column, so a row with several sizes needs one call per size against
-    ''' the same instid and ol_progr.
+    ''' call creates the row of its instid and ol_progr, so further quantities of that row go
+    ''' through AddQuantTTOrlistTC.
     ''' </summary>
     Public Overridable Function InsertTTOrlistTC(nIndiceTagliaTCP As Integer, ByVal strDitta As String, ByVal nInstid As Integer, ByVal nProgr As Integer, _
                                                  ByVal dQuant As Decimal) As Boolean
@@ -141,7 +141,8 @@ Partial Public Class CLDDBEMRP
 
     ''' <summary>
     ''' Stores a low-level code per article. nLLC goes into tt_magaz and nFaseTerz into tt_lotto, so
-    ''' readers of ttstlocs must read those columns with that meaning.
+    ''' readers of ttstlocs must read those columns with that meaning. An article and phase already
+    ''' in the instance keep their row.
     ''' </summary>
     Public Overridable Function InsertTTStlocs(ByVal strDitta As String, ByVal nInstid As Integer, ByVal strCodart As String, _
                                                ByVal nLLC As Integer, ByVal nFaseTerz As Integer) As Boolean
@@ -149,13 +150,15 @@ Partial Public Class CLDDBEMRP
         Try
             strSQL = " INSERT INTO ttstlocs " & _
                      "(codditt, instid, tt_codart, tt_magaz, tt_lotto) " & _
-                     " VALUES (" & CStrSQL(strDitta) & ", " & nInstid & ", " & CStrSQL(strCodart) & ", " & _
-                     nLLC & ", " & nFaseTerz & ")"
+                     " SELECT " & CStrSQL(strDitta) & ", " & nInstid & ", " & CStrSQL(strCodart) & ", " & _
+                     nLLC & ", " & nFaseTerz & _
+                     " WHERE NOT EXISTS (SELECT tt_codart FROM ttstlocs WHERE codditt = " & CStrSQL(strDitta) & _
+                     " AND instid = " & nInstid & " AND tt_codart = " & CStrSQL(strCodart) & " AND tt_lotto = " & nFaseTerz & ")"
 
             Execute(strSQL, DBTIPO.DBAZI, Nothing)
             Return True
         Catch ex As Exception
-            Return True
+            Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))
         End Try
     End Function
 

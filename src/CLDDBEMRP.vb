@@ -411,7 +411,8 @@ Partial Public Class CLDDBEMRP
             ' gets one level. A row whose parent is also its own child is never marked, which is
             ' why self-loops are deleted when the table is built.
             strSQL = " UPDATE zzllcmake SET zlm_select = 1" & _
-                     " WHERE NOT EXISTS (SELECT T2.zlm_padre" & _
+                     " WHERE codditt = " & CStrSQL(strDitta) & _
+                     " AND NOT EXISTS (SELECT T2.zlm_padre" & _
                      " FROM zzllcmake AS T2" & _
                      " WHERE T2.codditt = " & CStrSQL(strDitta) & _
                      " AND T2.zlm_figlio = zzllcmake.zlm_padre" & _
