@@ -188,10 +188,10 @@ Partial Public Class CLDDBEMRP
                     ' reservations, so stock 10 with 14 reserved gives -4. The lotcpro queries
                     ' below follow the same switch and must stay in step with this one.
                     If nchkPrenotDisp = 1 Then
-                        nEsist = NTSCDec((Ro("xap_esist")))
+                        nEsist = NTSCDec(Ro("xap_esist"))
                     Else
-                        nEsist = NTSCDec((Ro("xap_esist"))) - _
-                                    NTSCDec((Ro("xap_prenot")))
+                        nEsist = NTSCDec(Ro("xap_esist")) - _
+                                    NTSCDec(Ro("xap_prenot"))
                     End If
 
                     nEsist = ArrDbl(nEsist, 3)
@@ -213,7 +213,7 @@ Partial Public Class CLDDBEMRP
                             ", " & "' ', 0, ' ', 0, 0, 0, 0, " & CStrSQL(strCodart) & ", '" & NTSCStr(Ro("xar_tipoopz")) & "', " & _
                             CStrSQL(Ro("xar_unmis")) & ", " & CStrSQL(Ro("xar_unmis")) & ", " & CDblSQL(nEsist * -1) & ", " & CDblSQL(nEsist * -1) & ", " & _
                             "0, ' '" & ", " & "0, " & "0, " & CDataSQL(strDatelab) & _
-                            ", " & CInt(nFase) & ")"
+                            ", " & nFase & ")"
                         ' The row count returned by Execute is added to the caller's running
                         ' total.
                         lRow = lRow + Me.Execute(strSQL)
@@ -281,7 +281,7 @@ Partial Public Class CLDDBEMRP
                         ' An empty result means no job order is short, so no rows are written for
                         ' this article.
                         For c = 0 To xRs.Rows.Count - 1
-                            nQtD = ArrDbl(NTSCDec((xRs.Rows(c)("Esist"))), 3)
+                            nQtD = ArrDbl(NTSCDec(xRs.Rows(c)("Esist")), 3)
                             If nQtD < 0 Then
                                 ' The warning about job order 0 does not stop the row: the demand
                                 ' is still written on job order 0.
@@ -346,7 +346,7 @@ Partial Public Class CLDDBEMRP
                             xRs = OpenRecordset(strSQL)
 
                             For c = 0 To xRs.Rows.Count - 1
-                                nQtD = ArrDbl(NTSCDec((xRs.Rows(c)("Esist"))), 3)
+                                nQtD = ArrDbl(NTSCDec(xRs.Rows(c)("Esist")), 3)
                                 If nQtD >= 0 Then
                                     If NTSCStr(Ro("xar_gescomm")) = "S" And NTSCInt(xRs.Rows(c)("lp_commeca")) = 0 Then
                                         strErr = strErr & vbCrLf & "Determinazione fabbisogni impliciti: articolo '" & strCodart & "' gestito a commessa su ordini/impegni/magazzino con giacenza negativa sulla commessa 0 (zero) in LOTCPRO."
@@ -520,8 +520,8 @@ Partial Public Class CLDDBEMRP
 
                         For c = 0 To xRs.Rows.Count - 1
                             bCommessePresente = True
-                            nQtD = ArrDbl(NTSCDec((xRs.Rows(c)("Esist"))), 3)
-                            nScorta = ArrDbl(NTSCDec((xRs.Rows(c)("EsistORD"))), 3)
+                            nQtD = ArrDbl(NTSCDec(xRs.Rows(c)("Esist")), 3)
+                            nScorta = ArrDbl(NTSCDec(xRs.Rows(c)("EsistORD")), 3)
 
                             If NTSCStr(Ro("xar_gescomm")) = "S" And NTSCInt(xRs.Rows(c)("lp_commeca")) = 0 Then
                                 strErr = strErr & vbCrLf & "Determinazione fabbisogni impliciti: articolo '" & strCodart & "' gestito a commessa su ordini/impegni/magazzino con giacenza negativa sulla commessa 0 (zero) in LOTCPRO."
@@ -704,8 +704,8 @@ Partial Public Class CLDDBEMRP
 
                             For c = 0 To xRs.Rows.Count - 1
 
-                                nQtD = ArrDbl(NTSCDec((xRs.Rows(c)("Esist"))), 3)
-                                nScorta = ArrDbl(NTSCDec((xRs.Rows(c)("EsistORD"))), 3)
+                                nQtD = ArrDbl(NTSCDec(xRs.Rows(c)("Esist")), 3)
+                                nScorta = ArrDbl(NTSCDec(xRs.Rows(c)("EsistORD")), 3)
 
 
                                 If NTSCStr(Ro("xar_gescomm")) = "S" And NTSCInt(xRs.Rows(c)("lp_commeca")) = 0 Then
@@ -939,10 +939,10 @@ NextRec:
                             End If
 
                             If nchkPrenotDisp = 1 Then
-                                nEsist = NTSCDec((Ro("xap_esist")))
+                                nEsist = NTSCDec(Ro("xap_esist"))
                             Else
-                                nEsist = NTSCDec((Ro("xap_esist"))) - _
-                                            NTSCDec((Ro("xap_prenot")))
+                                nEsist = NTSCDec(Ro("xap_esist")) - _
+                                            NTSCDec(Ro("xap_prenot"))
                             End If
 
                             nEsist = ArrDbl(nEsist, 3)
@@ -963,7 +963,7 @@ NextRec:
                                     ", " & "' ', 0, ' ', 0, 0, 0, 0, " & CStrSQL(strCodart) & ", '" & NTSCStr(Ro("xar_tipoopz")) & "', " & _
                                     CStrSQL(Ro("xar_unmis")) & ", " & CStrSQL(Ro("xar_unmis")) & ", " & CDblSQL(nEsist * -1) & ", " & CDblSQL(nEsist * -1) & ", " & _
                                     "0, ' '" & ", " & "0, " & "0, " & CDataSQL(strDatelab) & _
-                                    ", " & CInt(nFase) & ", " & CStrSQL(Ro("xtb_destagl")) & ", " & ks & ")"
+                                    ", " & nFase & ", " & CStrSQL(Ro("xtb_destagl")) & ", " & ks & ")"
                                 lRow = lRow + Me.Execute(strSQL)
                             End If
 
@@ -998,7 +998,7 @@ NextRec:
                                 xRs = OpenRecordset(strSQL)
 
                                 For c = 0 To xRs.Rows.Count - 1
-                                    nQtD = ArrDbl(NTSCDec((xRs.Rows(c)("Esist"))), 3)
+                                    nQtD = ArrDbl(NTSCDec(xRs.Rows(c)("Esist")), 3)
                                     If nQtD < 0 Then
                                         If NTSCStr(Ro("xar_gescomm")) = "S" And NTSCInt(xRs.Rows(c)("apt_commeca")) = 0 Then
                                             strErr = strErr & vbCrLf & "Determinazione fabbisogni impliciti: articolo '" & strCodart & "' gestito a commessa su ordini/impegni/magazzino con giacenza negativa sulla commessa 0 (zero) in LOTCPRO."
@@ -1103,8 +1103,8 @@ NextRec:
                                 xRs = OpenRecordset(strSQL)
 
                                 For c = 0 To xRs.Rows.Count - 1
-                                    nQtD = ArrDbl(NTSCDec((xRs.Rows(c)("Esist"))), 3)
-                                    nScorta = ArrDbl(NTSCDec((xRs.Rows(c)("EsistORD"))), 3)
+                                    nQtD = ArrDbl(NTSCDec(xRs.Rows(c)("Esist")), 3)
+                                    nScorta = ArrDbl(NTSCDec(xRs.Rows(c)("EsistORD")), 3)
 
 
                                     If NTSCStr(Ro("xar_gescomm")) = "S" And NTSCInt(xRs.Rows(c)("apt_commeca")) = 0 Then

@@ -157,7 +157,7 @@ Partial Public Class CLDDBEMRP
                                 Case "M"
                                     ' A zero or negative minimum order discards the article with a
                                     ' message, so CalcolaLotto is only reached with dMinord > 0.
-                                    If dMinord <= (0) Then
+                                    If dMinord <= 0 Then
                                         strErr = strErr & vbCrLf & "Determinazione fabbisogni impliciti: articolo '" & strArtic & "', magazzino " & nMagaz & ": la politica di riordino è gestita 'A punto di riordino con lotto' e non è inserita la quantità minima ordinabile. Articolo scartato."
                                         GoTo prossimo
                                     Else
@@ -331,7 +331,7 @@ prossimo:
 
                             Select Case strTPRiord
                                 Case "M"
-                                    If dMinord <= (0) Then
+                                    If dMinord <= 0 Then
                                         strErr = strErr & vbCrLf & "Determinazione fabbisogni impliciti: articolo '" & strArtic & "', fase " & nFase & ", magazzino " & nMagaz & ": la politica di riordino è gestita 'A punto di riordino con lotto' e non è inserita la quantità minima ordinabile. Articolo scartato."
                                         GoTo prossimofase
                                     Else
@@ -501,7 +501,7 @@ prossimofase:
 
                                     Select Case strTPRiord
                                         Case "M"
-                                            If dMinord <= (0) Then
+                                            If dMinord <= 0 Then
                                                 strErr = strErr & vbCrLf & "Determinazione fabbisogni impliciti: articolo '" & strArtic & "', magazzino " & nMagaz & ": la politica di riordino è gestita 'A punto di riordino con lotto' e non è inserita la quantità minima ordinabile. Articolo scartato."
                                                 GoTo prossimovarlegno
                                             Else
@@ -680,7 +680,7 @@ prossimolegno:
 
                                     Select Case strTPRiord
                                         Case "M"
-                                            If dMinord <= (0) Then
+                                            If dMinord <= 0 Then
                                                 strErr = strErr & vbCrLf & "Determinazione fabbisogni impliciti: articolo '" & strArtic & "', fase " & nFase & ", magazzino " & nMagaz & ": la politica di riordino è gestita 'A punto di riordino con lotto' e non è inserita la quantità minima ordinabile. Articolo scartato."
                                                 GoTo prossimofaselegno
                                             Else

@@ -378,7 +378,7 @@ Partial Public Class CLDDBEMRP
                      " Min(ar_ggant) AS GGant " & _
                      " FROM zzdispsca INNER JOIN artico ON zzdispsca.codditt = artico.codditt AND zzdispsca.ttd_codart = artico.ar_codart " & _
                      " WHERE artico.codditt = " & CLN__STD.CStrSQL(strDitta) & _
-                     " AND ar_ggant > 0 AND ar_consmrp = 'S' AND ttd_datcons <= " & CLN__STD.CDataSQL(CDate(dtMinAntPost)) & " " 'dipende da Preferenze
+                     " AND ar_ggant > 0 AND ar_consmrp = 'S' AND ttd_datcons <= " & CLN__STD.CDataSQL(dtMinAntPost) & " " 'dipende da Preferenze
 
             If bFiltroArticoli Then
                 strSQL = strSQL & "AND ttd_codart IN (SELECT tt_codart FROM ttstlocs WHERE codditt = " & CLN__STD.CStrSQL(strDitta) & _
@@ -393,7 +393,7 @@ Partial Public Class CLDDBEMRP
                      "Min(ar_ggant) AS GGant " & _
                      " FROM zzdispsca INNER JOIN artico ON zzdispsca.codditt = artico.codditt AND zzdispsca.ttd_codart = artico.ar_codart " & _
                      " WHERE artico.codditt = " & CLN__STD.CStrSQL(strDitta) & _
-                     " AND ar_ggant > 0 AND ar_consmrp = 'S' AND ttd_datcons > " & CLN__STD.CDataSQL(CDate(dtMinAntPost)) & " " 'dipende da Preferenze
+                     " AND ar_ggant > 0 AND ar_consmrp = 'S' AND ttd_datcons > " & CLN__STD.CDataSQL(dtMinAntPost) & " " 'dipende da Preferenze
 
             ' Same article filter as above, repeated so the later-dated half is limited to the
             ' same articles.

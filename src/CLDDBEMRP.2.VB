@@ -33,7 +33,7 @@ Partial Public Class CLDDBEMRP
                      " AND NOT EXISTS (SELECT T1.zln_codart FROM zzllcnew AS T1 WHERE T1.codditt = " & CStrSQL(strDitta) & " AND T1.zln_codart = ar_codart)"
             Execute(strSQL)
 
-            strSQL = " DELETE FROM zzllcmake WHERE codditt = " & CStrSQL((strDitta))
+            strSQL = " DELETE FROM zzllcmake WHERE codditt = " & CStrSQL(strDitta)
             Execute(strSQL)
 
 

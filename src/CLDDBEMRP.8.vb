@@ -178,7 +178,7 @@ Partial Public Class CLDDBEMRP
                                     & "0, " _
                                     & "movord.mo_rigaor, " _
                                     & "movord.mo_fase" & _
-                                    ", tb_dest" & Format(lCont, "00") & " ," & CStr(lCont) & " "
+                                    ", tb_dest" & Format(lCont, "00") & " ," & lCont & " "
 
                     ' The inner join to tabtagl drops size-grid articles whose ar_codtagl has no
                     ' tabtagl row. The inner join to movordtc drops lines that have no per-size
@@ -372,7 +372,7 @@ Partial Public Class CLDDBEMRP
 
                     strSQL = strSQL & " movord.mo_commeca, movord.mo_subcommeca, 0, movord.mo_codclie, " _
                                     & "ko_datcons, anagra.an_descr1, movord.mo_misura1, movord.mo_misura2, " _
-                                    & "movord.mo_misura3, 0, movord.mo_fase, tb_dest" & Format(lCont, "00") & ", " & CStr(lCont) & " FROM ((((anagra INNER JOIN keyord " _
+                                    & "movord.mo_misura3, 0, movord.mo_fase, tb_dest" & Format(lCont, "00") & ", " & lCont & " FROM ((((anagra INNER JOIN keyord " _
                                     & "ON anagra.codditt = keyord.codditt AND anagra.an_conto = keyord.ko_conto) " _
                                     & "INNER JOIN movord ON movord.codditt = keyord.codditt AND movord.mo_tipork = keyord.ko_tipork " _
                                     & "AND movord.mo_anno = keyord.ko_anno AND movord.mo_serie = keyord.ko_serie " _
@@ -486,7 +486,7 @@ Partial Public Class CLDDBEMRP
                                     & " SELECT " & CStrSQL(strDitta) & ", ordlist.ol_codart, ordlist.ol_magaz, ordlist.ol_datcons, ordlist.ol_tipork, 0, ' ', 0, 0, 0, 0, " _
                                     & "ordlist.ol_codart, ar_tipoopz, ordlist.ol_unmis, ordlist.ol_ump, 0, ordlisttc.ol_quant" & Format(lCont, "00") & ", ordlist.ol_commeca, ordlist.ol_subcommeca, " _
                                     & "0, ordlist.ol_codclie, ordlist.ol_datord, anagra.an_descr1, ordlist.ol_misura1, ordlist.ol_misura2, ordlist.ol_misura3, ordlist.ol_progr, 0, " _
-                                    & "ordlist.ol_olprogr, ordlist.ol_fase, tb_dest" & Format(lCont, "00") & ", " & CStr(lCont) & " FROM ((((ordlist AS T1 INNER JOIN ordlist ON T1.codditt = ordlist.codditt AND T1.ol_progr = ordlist.ol_olprogr)" _
+                                    & "ordlist.ol_olprogr, ordlist.ol_fase, tb_dest" & Format(lCont, "00") & ", " & lCont & " FROM ((((ordlist AS T1 INNER JOIN ordlist ON T1.codditt = ordlist.codditt AND T1.ol_progr = ordlist.ol_olprogr)" _
                                     & " INNER JOIN ordlisttc ON ordlist.codditt = ordlisttc.codditt AND ordlist.ol_progr = ordlisttc.ol_progr)" _
                                     & " INNER JOIN artico ON ordlist.codditt = artico.codditt AND ordlist.ol_codart = artico.ar_codart)" _
                                     & " INNER JOIN tabtagl ON artico.codditt = tabtagl.codditt AND artico.ar_codtagl = tabtagl.tb_codtagl)" _

@@ -39,9 +39,6 @@ Partial Public Class CLDDBEMRP
 	Public Overridable Function CreaDomind8_14(ByVal strDitta As String, ByVal bTcp As Boolean, ByVal lCommecain As Integer, ByVal lCommecafi As Integer, ByVal bFiltroCommessaSuFabSec As Boolean, ByVal nchkProptra() As Integer, ByRef lRow As Integer) As Boolean
 		' Crea righe tti per PT
 		Dim strSQL As String = ""
-		Dim lRowApp As Integer
-		
-		lRowApp = 0
 		
 		Try
 			
