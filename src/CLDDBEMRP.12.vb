@@ -45,7 +45,7 @@ Partial Public Class CLDDBEMRP
         Dim dMinord As Decimal
         Dim dQta As Decimal
         Dim dSublotto As Decimal
-        Dim xInQuatro As Decimal
+        Dim dFabbisogno As Decimal
         Dim bRileva As Boolean
 
         Try
@@ -151,7 +151,7 @@ Partial Public Class CLDDBEMRP
                             ' Policy M uses the minimum stock itself as the need, passed through
                             ' ArrDbl with 3. It goes to CalcolaLotto together with the minimum
                             ' order and the sub-lot. No stock on hand is read in this method.
-                            xInQuatro = CLN__STD.ArrDbl(dScomin, 3)
+                            dFabbisogno = CLN__STD.ArrDbl(dScomin, 3)
 
                             Select Case strTPRiord
                                 Case "M"
@@ -162,7 +162,7 @@ Partial Public Class CLDDBEMRP
                                         GoTo prossimo
                                     Else
                                         'calcolo qta in base a fabbisogno e lotto di riordino
-                                        dQta = CalcolaLotto(xInQuatro, dMinord, dSublotto)
+                                        dQta = CalcolaLotto(dFabbisogno, dMinord, dSublotto)
                                     End If
                                 Case "N"
                                     ' A missing maximum is tested first, so an unset value gets
@@ -327,7 +327,7 @@ prossimo:
                                 GoTo prossimofase
                             End If
 
-                            xInQuatro = CLN__STD.ArrDbl(dScomin, 3)
+                            dFabbisogno = CLN__STD.ArrDbl(dScomin, 3)
 
                             Select Case strTPRiord
                                 Case "M"
@@ -336,7 +336,7 @@ prossimo:
                                         GoTo prossimofase
                                     Else
                                         'calcolo qta in base a fabbisogno e lotto di riordino
-                                        dQta = CalcolaLotto(xInQuatro, dMinord, dSublotto)
+                                        dQta = CalcolaLotto(dFabbisogno, dMinord, dSublotto)
                                     End If
                                 Case "N"
                                     If dScomax <= 0 Then
@@ -497,7 +497,7 @@ prossimofase:
 
                                     ' The validation and quantity rules are the same as in the
                                     ' phase-zero pass, applied to the values of variant i.
-                                    xInQuatro = CLN__STD.ArrDbl(dScomin, 3)
+                                    dFabbisogno = CLN__STD.ArrDbl(dScomin, 3)
 
                                     Select Case strTPRiord
                                         Case "M"
@@ -506,7 +506,7 @@ prossimofase:
                                                 GoTo prossimovarlegno
                                             Else
                                                 'calcolo qta in base a fabbisogno e lotto di riordino
-                                                dQta = CalcolaLotto(xInQuatro, dMinord, dSublotto)
+                                                dQta = CalcolaLotto(dFabbisogno, dMinord, dSublotto)
                                             End If
                                         Case "N"
                                             If dScomax <= 0 Then
@@ -676,7 +676,7 @@ prossimolegno:
                                         GoTo prossimofaselegno
                                     End If
 
-                                    xInQuatro = CLN__STD.ArrDbl(dScomin, 3)
+                                    dFabbisogno = CLN__STD.ArrDbl(dScomin, 3)
 
                                     Select Case strTPRiord
                                         Case "M"
@@ -685,7 +685,7 @@ prossimolegno:
                                                 GoTo prossimofaselegno
                                             Else
                                                 'calcolo qta in base a fabbisogno e lotto di riordino
-                                                dQta = CalcolaLotto(xInQuatro, dMinord, dSublotto)
+                                                dQta = CalcolaLotto(dFabbisogno, dMinord, dSublotto)
                                             End If
                                         Case "N"
                                             If dScomax <= 0 Then

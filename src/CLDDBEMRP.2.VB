@@ -78,11 +78,11 @@ Partial Public Class CLDDBEMRP
     End Function
 
     Public Overridable Function AggiornaLLC(ByVal strDitta As String, ByVal bArtico As Boolean) As Boolean
-        Dim strSQL As String = "", AppTrans As DbConnection = Nothing
+        Dim strSQL As String = "", conn As DbConnection = Nothing
         Try
 
-            AppTrans = ApriDB()
-            ApriTrans(AppTrans)
+            conn = ApriDB()
+            ApriTrans(conn)
 
             If bArtico Then
 
@@ -92,7 +92,7 @@ Partial Public Class CLDDBEMRP
                         " WHERE zzllcnew.codditt = " & CStrSQL(strDitta) & _
                         " AND zln_llcode < 9999" & _
                         " AND ar_gesfasi = 'N'"
-                Execute(strSQL, , AppTrans)
+                Execute(strSQL, , conn)
 
                 strSQL = " UPDATE artfasi" & _
                         " SET af_livmindb = zln_llcode " & _
@@ -100,7 +100,7 @@ Partial Public Class CLDDBEMRP
                         " WHERE zzllcnew.codditt = " & CStrSQL(strDitta) & _
                         " AND zln_llcode < 9999" & _
                         " AND ar_gesfasi = 'S'"
-                Execute(strSQL, , AppTrans)
+                Execute(strSQL, , conn)
 
             Else
 
@@ -110,13 +110,13 @@ Partial Public Class CLDDBEMRP
                          " FROM distbas INNER JOIN zzllcnew ON distbas.codditt = zzllcnew.codditt AND distbas.db_coddb = zzllcnew.zln_codart" & _
                          " WHERE zzllcnew.codditt = " & CStrSQL(strDitta) & _
                          " AND zln_llcode < 9999"
-                Execute(strSQL, , AppTrans)
+                Execute(strSQL, , conn)
 
             End If
 
             'TRANSAZIONE
             ChiudiTrans()
-            AppTrans.Close()
+            conn.Close()
 
             Return True
 
