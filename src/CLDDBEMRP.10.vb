@@ -378,7 +378,7 @@ Partial Public Class CLDDBEMRP
 
                     End If
 
-                    'MODIFICATO PER CONTROLLARE ESISTENZA +IMPEGNI+RIORD<SCOMINIMA
+                    'CONTROLLO ESISTENZA + IMPEGNI + RIORDINI < SCORTA MINIMA
                     '************************************************
                     'LOTTO DI RIORDINO
                     '************************************************
@@ -900,8 +900,9 @@ NextRec:
                                     nlotto = NTSCDec(Ro("xar_sublotto"))
                                 Else
                                     strPolicy = NTSCStr(xRs.Rows(0)("am_polriord"))
-                                    ' An empty per-size minimum order from the left join is read
-                                    ' as 0, which makes policy M skip the article below.
+                                    ' An empty per-size minimum order from the left join sets the
+                                    ' minimum order and both stock limits to 0, so policy M gets
+                                    ' no reorder row.
                                     nMinord = NTSCDec(IIf(NTSCStr(xRs.Rows(0)("am_minord")) = "", 0, xRs.Rows(0)("am_minord")))
                                     nScomin = NTSCDec(IIf(NTSCStr(xRs.Rows(0)("am_minord")) = "", 0, xRs.Rows(0)("am_scomin")))
                                     nScomax = NTSCDec(IIf(NTSCStr(xRs.Rows(0)("am_minord")) = "", 0, xRs.Rows(0)("am_scomax")))

@@ -385,7 +385,7 @@ prossimofase:
                     ts.Clear()
                     ts.Dispose()
 
-                    'STEP LEGNI
+                    'INIZIO LEGNI
 
                     If bTcp Then
 
@@ -424,7 +424,7 @@ prossimofase:
                             ' warehouse, whatever the phase. It uses artprotc, not artpro.
                             ts = Me.OpenRecordset(strSQL)
                             If ts.Rows.Count > 0 Then
-                                'modificata a causa del mancato aggiornamento della tabtagl. verifica se almeno un articolo legna
+                                ' A blank tb_destagl on the first row means tabtagl has no label for variant i, so the whole pass is skipped.
                                 If Trim(CLN__STD.NTSCStr(ts.Rows(0).Item("tb_destagl"))) = "" Then GoTo prossimolegno
                                 For righe As Integer = 0 To ts.Rows.Count - 1
                                     'leggo articolo da magaz fase zero 
@@ -591,7 +591,7 @@ prossimolegno:
                             ' only the listed phase is dropped.
                             ts = Me.OpenRecordset(strSQL)
                             If ts.Rows.Count > 0 Then
-                                'modificata a causa del mancato aggiornamento della tabtagl. verifica se almeno un articolo legna
+                                ' A blank tb_destagl on the first row means tabtagl has no label for variant i, so the whole pass is skipped.
                                 If Trim(CLN__STD.NTSCStr(ts.Rows(0).Item("tb_destagl"))) = "" Then GoTo prossimof_legno
                                 For righe As Integer = 0 To ts.Rows.Count - 1
                                     strArtic = CLN__STD.NTSCStr(ts.Rows(righe).Item("ar_codart"))

@@ -308,7 +308,7 @@ Partial Public Class CLDDBEMRP
             Me.Execute(strSQL)
 
             ' Warehouses with tb_applotti = 'N' turn F, O and M into G. Because this runs after
-            ' the step above, an M row in a warehouse with both flags 'N' becomes F there and then
+            ' the update above, an M row in a warehouse with both flags 'N' becomes F there and then
             ' G here.
             strSQL = " UPDATE zzdispsca " & _
                      " SET zzdispsca.ttd_polriord = 'G' " & _

@@ -157,7 +157,7 @@ Partial Public Class CLDDBEMRP
         Dim strSQL As String = ""
 
         Try
-            ' Only rows of types B to G on exactly dtDataCons are returned, and only those whose
+            ' Only B to G rows with ttd_datpost = dtDataCons are returned, and only those whose
             ' own quantity is no more than dQuant. The ORDER BY decides which rows the caller
             ' meets first.
             strSQL = " SELECT ttd_progr, ttd_quant, ttd_tipo, ttd_tipork, ttd_numord, ttd_serie, ttd_anno, ttd_riga, ttd_progrol, ttd_ump, " & _

@@ -333,7 +333,7 @@ Partial Public Class CLDDBEMRP
                 strSQL &= " AND ol_subcommeca = " & CStrSQL(strSubCommeca) & " "
             End If
 
-            ' Closes the subquery opened at 287, so the optional measure or sub-job filters added
+            ' Closes the IN subquery opened above, so the optional measure or sub-job filters added
             ' just above limit only the H rows in the subquery. The Y rows themselves are grouped
             ' by their own columns below.
             strSQL &= " ) GROUP BY ol_codart, ol_fase, ol_datcons, ol_magaz, ol_commeca, ol_unmis, ol_magimp, " & _
@@ -369,7 +369,7 @@ Partial Public Class CLDDBEMRP
             Execute(strSQL)
 
             ' The 'T' records are found through the Y rows that point to this H row, so this
-            ' delete has to run before those Y rows are removed at 356; run it later and the
+            ' delete has to run before those Y rows are removed below; run it later and the
             ' subquery finds nothing and the 'T' records are left behind.
             strSQL = " DELETE FROM zzdispsca " & _
                      " WHERE codditt = " & CStrSQL(strDitta) & _
@@ -392,7 +392,7 @@ Partial Public Class CLDDBEMRP
 
             ' Removes the Y rows whose ol_olprogr points to the removed H row. The subquery
             ' filters on ol_olprogr, not on the H row itself, so it still finds them after the
-            ' delete at 350. The count is added to lOrdlistdel too.
+            ' H row delete above. The count is added to lOrdlistdel too.
             strSQL = " DELETE FROM ttorlist " & _
                      " WHERE codditt = " & CStrSQL(strDitta) & _
                      " AND instid = " & lIIOrlist & _

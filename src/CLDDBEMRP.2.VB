@@ -60,7 +60,7 @@ Partial Public Class CLDDBEMRP
                 'mette a zero la fase per gli articoli a gestione fasi
                 'non si parla di semilavorati e materiali che hanno diverse fasi quindi
                 'il codice sopra messo è ininfluente
-                'errore introdotto in quanto l'utente non aveva sullo stesso codice diverse fasi
+                'presuppone che l'utente non abbia diverse fasi sullo stesso codice
                 strSQL = " UPDATE zzllcnew" & _
                          " SET zln_fase = 0 " & _
                          " FROM zzllcnew INNER JOIN artico ON zzllcnew.codditt = artico.codditt AND zzllcnew.zln_codart = artico.ar_codart " & _

@@ -291,7 +291,7 @@ Partial Public Class CLDDBEMRP
 			If bTrattaZZAssDisp Then
 				' The temporary reference moves into the final column with the offset. For
 				' example, 3 with lPrimoRk 100 gives 102. The zeroing that follows must come
-				' second. After it, the > 0 filter skips these rows if the step is run again.
+				' second. After it, the > 0 filter skips these rows if these updates run again.
 				strSQL = " UPDATE zzassdisp " _
 							& " SET tta_dsprogrol = tta_dstprogrol + " & (lPrimoRk - 1) _
 							& "  WHERE codditt = " & CStrSQL(strDitta) _
@@ -333,7 +333,7 @@ Partial Public Class CLDDBEMRP
 		Dim myerror As Exception
 
 		Try
-			' With the article filter active, only rows matching an article and lot in ttstlocs
+			' With the article filter active, only rows matching an article and phase in ttstlocs
 			' are kept. The method then returns at once, and the option flags below are ignored.
 			If bFiltroArticoli And (nckSoloArtFilt = 1) Then
 				strSQL = " DELETE FROM zzdispsca" _

@@ -41,7 +41,7 @@ Partial Public Class CLDDBEMRP
                      CDblSQL(dMisura2) & ", " & CDblSQL(dMisura3) & ", " & CDataSQL(strDataOrd) & " , " & _
                      nCommecaOrd & ", " & lConto1 & ", " & lConto2 & ", " & nTaskId & ", " & nFaseTerz & "," & CStrSQL(strDescrTagliaTCP) & "," & nIndiceTagliaTCP & ")"
 
-            ' Every write in this class goes to the company database (DBAZI).
+            ' Every write in this file goes to the company database (DBAZI).
             Execute(strSQL, DBTIPO.DBAZI, Nothing)
             Return True
         Catch ex As Exception
@@ -164,8 +164,8 @@ Partial Public Class CLDDBEMRP
 
     ''' <summary>
     ''' Writes one work phase of a proposed order. The executed times and quantities start at 0,
-    ''' at_flevas is fixed to 'C', at_progrol to 0 and at_sutipork to 'H'. Only planned times,
-    ''' planned quantity and the links to the next phase come from the caller.
+    ''' at_flevas is fixed to 'C', at_progrol to 0 and at_sutipork to 'H'. Of the times and
+    ''' quantities, only the planned ones come from the caller.
     ''' </summary>
     Public Overridable Function InsertTTZZAtt(ByVal strDitta As String, ByVal nInstid As Integer, ByVal lProgr As Integer, _
                                               ByVal nFase As Integer, ByVal strCoddb As String, ByVal lCodlavo As Integer, _

@@ -150,7 +150,7 @@ Partial Public Class CLDDBEMRP
         End Try
     End Function
     ''' <summary>
-    ''' Loads purchase proposals (ol_tipork 'H') as type 'F' rows with their full quantity.
+    ''' Loads production proposals (ol_tipork 'H') as type 'F' rows with their full quantity.
     ''' Proposals carry no order number, so year, series, number and line are 0 or blank, and
     ''' ttd_progrol holds ol_progr to identify them.
     ''' </summary>

@@ -8,7 +8,7 @@ Partial Public Class CLDDBEMRP
 
 	'#################  RIORDINO A PUNTO DI RIORDINO     #################
 	
-	' Step 2-15: Crea DispSca per articoli gestiti senza fasi e senza lotti
+	' Moves availability dates to the commitment start date or to the processing date
 	Public Overridable Function CreaDispSca8_14(ByVal strDitta As String, ByVal strDataDisp As String, ByVal strDatElab As String, ByVal bNonConsidDataOrdiniROP As Boolean, ByVal nchkNonconsdatord As Integer, ByVal nchkNonconsDatImp As Integer) As Boolean
         Dim sSQL As String
         
@@ -39,7 +39,7 @@ Partial Public Class CLDDBEMRP
 
             If bNonConsidDataOrdiniROP = True Then
                 ' Per gli articoli NON gestiti a PMP e solo per gli ordini, in aggiunta
-                ' al PUNTO 1 (Vedi sopra) si imposta la data delle disponibilità uguale
+                ' al primo UPDATE (vedi sopra) si imposta la data delle disponibilità uguale
                 ' alla data dell'elaborazione.
                 ' In tal modo gli ordini programmati non necessitano di una data di consegna
                 ' minima limitata ai PRIMI CENTOTTANTA giorni e quindi il ROP a 365 gg può essere
@@ -89,7 +89,7 @@ Partial Public Class CLDDBEMRP
 
     End Function
 
-	' Step 2-16: Crea DispSca per articoli gestiti senza fasi e senza lotti
+	' Reads the availability rows of articles without phases, with their grouping settings
 	' #################  Inizio codice in databinding  #################
     Public Overridable Function CreaDispSca8_15(ByVal strDitta As String, ByRef dttTmp As DataTable) As Boolean
 		
@@ -116,7 +116,7 @@ Partial Public Class CLDDBEMRP
 		
 	End Function
 
-	' Step 2-16-1: Crea DispSca per articoli gestiti senza fasi e senza lotti
+	' Sets the date of one availability row, unless its grouping period (warehouse value, else article value) is 'G'
 	Public Overridable Function CreaDispSca8_15_1(ByVal strDitta As String, ByVal strAmPerragg As String, ByVal strArPerragg As String, ByVal strDatcons As String, ByVal nProgr As Integer) As Boolean
 
         Dim sSQL As String
@@ -143,7 +143,7 @@ Partial Public Class CLDDBEMRP
 
     End Function
 	
-	' Step 2-17: Crea DispSca per articoli gestiti con le fasi e senza lotti
+	' Reads the availability rows of articles with phases, with their grouping settings
     Public Overridable Function CreaDispSca8_16(ByVal strDitta As String, ByRef dttTmp As DataTable) As Boolean
 		
 		Dim sSQL As String
@@ -170,7 +170,7 @@ Partial Public Class CLDDBEMRP
 		
 	End Function
 	
-	' Step 2-18: Eliminazione delle disponibilità per magazzini non processabili nell'MRP
+	' Eliminazione delle disponibilità per magazzini non processabili nell'MRP
 	Public Overridable Function CreaDispSca8_17(ByVal strDitta As String) As Boolean
 		
 		Dim sSQL As String
@@ -197,7 +197,7 @@ Partial Public Class CLDDBEMRP
 		
 	End Function
 	
-	'Step 2-19: Creazione della tabella delle assegnazioni delle disponibilità
+	'Creazione della tabella delle assegnazioni delle disponibilità
 	Public Overridable Function CreaDispSca8_18(ByVal strDitta As String) As Boolean
 		
 		Dim sSQL As String
@@ -241,7 +241,7 @@ Partial Public Class CLDDBEMRP
 		
 	End Function
 	
-	' Step 2-20: Inizializzazione tipo ordine per disponibilità
+	' Inizializzazione tipo ordine per disponibilità
 	Public Overridable Function CreaDispSca8_19(ByVal strDitta As String) As Boolean
 		
 		Dim sSQL As String
@@ -268,7 +268,7 @@ Partial Public Class CLDDBEMRP
 	
 	'#################  INIZIO IMPEGNI                   #################
 	
-	' Step 3-1: Creazione della tabella dei pre-ordini da impegnare ai fini MRP
+	' Creazione della tabella dei pre-ordini da impegnare ai fini MRP
 	Public Overridable Function CreaDomind8_1(ByVal strDitta As String) As Boolean
 		
 		Dim sSQL As String
@@ -288,7 +288,7 @@ Partial Public Class CLDDBEMRP
 		
 	End Function
 	
-	' Step 3-2: Carico dei pre-ordini da impegnare ai fini MRP
+	' Carico dei pre-ordini da impegnare ai fini MRP
     Public Overridable Function CreaDomind8_2(ByVal strDitta As String, ByVal bTcp As Boolean, ByVal bIncludiArtNoInventario As Boolean, ByVal lCommecain As Integer, ByVal lCommecafi As Integer, ByVal nchkPrenotfabb As Integer, ByVal bImpegniSel As Boolean, ByVal strSQLWHERE As String, ByVal nchkPrenotDisp As Integer, ByRef lRow As Integer) As Boolean
 
         Dim index As Integer

@@ -42,7 +42,7 @@ Partial Public Class CLDDBEMRP
 		
 		Try
 			
-			'Riprese Ordini Cliente su articoli PT                        (Type DOC)
+			'Proposte di trasferimento (ordlist, ol_tipork 'X') su articoli senza taglie
 			strSQL = " INSERT INTO zzdomind" & _
 					 " (codditt, tti_codart, tti_codmaga, tti_datcons, tti_tipork," & _
 					 " tti_anno, tti_serie, tti_numord, tti_riga," & _

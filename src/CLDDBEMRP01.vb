@@ -40,7 +40,7 @@ Partial Public Class CLDDBEMRP
     ''' Rescales at_tempesepr in proportion to the new quantity, then stores that quantity.
     ''' </summary>
     Public Overridable Function UpdateTTZZAtt(ByVal strDitta As String, ByVal lIIzzatt As Integer, ByVal nProgr As Integer, ByVal dQuant As Decimal) As Boolean
-        'Aggiorna il peso rapportandolo alla nuova quantità
+        'Aggiorna il tempo di esecuzione rapportandolo alla nuova quantità
         Dim sSQL As String = ""
 
         Try
@@ -178,7 +178,7 @@ Partial Public Class CLDDBEMRP
                 " AND cicli.dd_dtfival >=" & CDataSQL(dtDatord)
             End If
 
-            ' Inserita commessa nell'estrazione
+            ' Filtro per commessa nell'estrazione
             If bUsaFiltroCommessa Then
                 ' Job order 0 keeps only generic rows.
                 If lCommeca = 0 Then
